@@ -36,10 +36,10 @@ Public Class frm_InfoLic
         Select Case e.KeyCode
             Case Keys.J
                 Me.SaveLic("J")
-                Me.Btn_Ja.Select()
+                StartMenu()
             Case Keys.N
                 Me.SaveLic("N")
-                Me.Btn_Nein.Select()
+                StartMenu()
         End Select
     End Sub
 

@@ -20,7 +20,7 @@ Public Class frm_MsgKarteEinstecken
             .SizeMode = PictureBoxSizeMode.StretchImage
             ' FromFile throws if the image is missing under m_Data.ImgPath. The picture is
             ' stretched into the 32x32 box.
-            .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "\Ausrufungszeichen.gif")
+            .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "/Ausrufungszeichen.gif")
         End With
 
         Me.Controls.Add(Me.PictureBox)

@@ -14,7 +14,7 @@ Public Class frm_Orgin
         For i = 0 To MdiParent.MdiChildren.Length - 1
             If CType(MdiParent.MdiChildren(i), Form).Name.Contains((Me.GetType.ToString)) Then iCount = iCount + 1
         Next
-        If IsNothing(MdiParent) Then
+        If MdiParent.IsMdiContainer Then
             Me.MdiParent = MdiParent
         End If
         ' Load parses this name, so it must keep the form "Namespace.Type_n". The third open
@@ -54,8 +54,9 @@ Public Class frm_Orgin
         PreViewFrm = Me
     End Sub
 
-    Private Sub frm_Orgin_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
-        ' Runs on every close, including Escape and Alt+C.
+    Private Sub frm_Orgin_FormClosed(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        ' Runs on every close, including Escape and Alt+C. FormClosing, since Mono has already
+        ' disposed an MDI child when FormClosed comes.
         SaveFormSettings(Me)
     End Sub
 
@@ -284,14 +285,14 @@ Public Class frm_Orgin
             Box.Controls.Add(Me)
         End Sub
         ''' <summary>
-        ''' The normal image is read from MePfad &amp; "\Btn" &amp; MeName &amp; "00.jpg" and the
-        ''' focused one from "01.jpg", e.g. "img\BtnOK00.jpg". The button takes its size from the
+        ''' The normal image is read from MePfad &amp; "/Btn" &amp; MeName &amp; "00.jpg" and the
+        ''' focused one from "01.jpg", e.g. "img/BtnOK00.jpg". The button takes its size from the
         ''' normal image. A missing file throws.
         ''' </summary>
         Sub New(MeName As String, MePfad As String, x As Integer, y As Integer, ByRef Box As Control)
             Me.Location = New Point(x, y)
             Me.Name = "Btn_" & MeName
-            MePfad = MePfad & "\Btn"
+            MePfad = MePfad & "/Btn"
             Me.Image_1 = Bitmap.FromFile(MePfad & MeName & "00.jpg")
             Me.Image_2 = Bitmap.FromFile(MePfad & MeName & "01.jpg")
             Me.AutoSizeMode = Windows.Forms.AutoSizeMode.GrowAndShrink

@@ -61,7 +61,7 @@ Public Class frm_Rezept
         Me.Rezept1.Focus()
     End Sub
 
-    Private Sub frm_Rezept_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frm_Rezept_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' Moving focus off the date picker raises DTP.LostFocus, which copies the picked date into
         ' Unfalltag before the fields are read.
@@ -203,7 +203,7 @@ Public Class frm_Rezept
         With Me.PictureBox
             .Dock = DockStyle.Fill
             .SizeMode = PictureBoxSizeMode.StretchImage
-            .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "\Rezept.png")
+            .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "/Rezept.png")
             .Name = "IMG"
         End With
         Me.Controls.Add(PictureBox)
@@ -318,10 +318,10 @@ Public Class frm_Rezept
             .BackColor = Color.Transparent
             ' Falls back to img.png when Stempel.png cannot be loaded.
             Try
-                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "\Stempel.png")
+                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "/Stempel.png")
 
             Catch ex As Exception
-                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "\img.png")
+                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "/img.png")
             End Try
             .Visible = True
         End With
@@ -451,7 +451,7 @@ Ende:
         With obj
             ' Every box starts unchecked, with suffix 00.
             .Name = "rz" & index & "_" & "00"
-            .Image = Image.FromFile(m_Data.ImgPath & "\" & .Name & ".png")
+            .Image = Image.FromFile(m_Data.ImgPath & "/" & .Name & ".png")
             .Height = H
             .Width = W
             .Left = L
@@ -585,10 +585,10 @@ Ende:
             ' file is picked by the same name, so rz<n>_00.png and rz<n>_01.png must both exist in
             ' ImgPath.
             If .Name.Split("_").GetValue(1).ToString = "00" Then
-                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "\" & .Name.Split("_").GetValue(0).ToString & "_" & "01.png")
+                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "/" & .Name.Split("_").GetValue(0).ToString & "_" & "01.png")
                 .Name = .Name.Split("_").GetValue(0).ToString & "_" & "01"
             Else
-                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "\" & .Name.Split("_").GetValue(0).ToString & "_" & "00.png")
+                .Image = System.Drawing.Bitmap.FromFile(m_Data.ImgPath & "/" & .Name.Split("_").GetValue(0).ToString & "_" & "00.png")
                 .Name = .Name.Split("_").GetValue(0).ToString & "_" & "00"
 
             End If

@@ -200,7 +200,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
 
     End Sub
 
-    Private Sub frm_VkSuchen_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frm_VkSuchen_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' The layout is written back only when a column width changed after the form was shown.
         If ColumnSaveFlg = True Then SaveGridParameter()
@@ -262,10 +262,9 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
                 With Dat_Grid
                     For Each obj In .SelectedRows
                         strSQL = obj.ToString
-                        ' Each entry of SelectedRows turns into text like "DataGridViewRow {
-                        ' Index=5 }". Splitting at "=" gives " 5 }", and Val reads the leading
-                        ' number and stops at the brace, so Zeile becomes 5, the grid row index.
-                        Zeile = Val(strSQL.Split("=")(1).ToString)
+                        ' Each entry of SelectedRows is a DataGridViewRow, and its Index is the
+                        ' grid row index.
+                        Zeile = obj.Index
 
                         VKID = Dat_Grid.Rows(Zeile).Cells("IDVK").Value.ToString
                         Dim rec As New ADODB.Recordset

@@ -198,7 +198,9 @@ Module mod_Form
         If FormFields(0) < 0 Then FormFields(0) = 0
         If FormFields(1) < 0 Then FormFields(1) = 0
 
-        f.SetBounds(FormFields(0), FormFields(1), FormFields(2), FormFields(3))
+        ' Windows holds a form to its MinimumSize here, Mono does not for an MDI child: the
+        ' defaults with size 0 rely on it.
+        f.SetBounds(FormFields(0), FormFields(1), Math.Max(FormFields(2), f.MinimumSize.Width), Math.Max(FormFields(3), f.MinimumSize.Height))
 
 
         FormSettings = True

@@ -119,10 +119,10 @@ Module mod_Rezept
                     ' button as bit 0. BtnWert 5 (binary 101) selects the first and third buttons.
                     ' Buttons whose bit is clear keep their current image and name.
                     If (CLng(BtnWert) And 2 ^ z) <> 0 Then
-                        PBox.Image = Image.FromFile(m_Data.ImgPath & "\" & _
+                        PBox.Image = Image.FromFile(m_Data.ImgPath & "/" & _
                             PBox.Name.Split("_"c).GetValue(0).ToString & "_01.png")
                         ' The name carries the selected state. A button named "Btn3_00" loads
-                        ' ImgPath\Btn3_01.png and is renamed "Btn3_01". Only the part before the
+                        ' ImgPath/Btn3_01.png and is renamed "Btn3_01". Only the part before the
                         ' first underscore is kept.
                         PBox.Name = PBox.Name.Split("_"c).GetValue(0).ToString & "_01"
                     End If
@@ -271,7 +271,7 @@ Module mod_Rezept
                     End If
                     ' Same bit rule as in LoadDataRezept: bit z selects the button at position z.
                     If (CLng(BtnWert) And 2 ^ z) <> 0 Then
-                        PBox.Image = Image.FromFile(m_Data.ImgPath & "\" & _
+                        PBox.Image = Image.FromFile(m_Data.ImgPath & "/" & _
                             PBox.Name.Split("_"c).GetValue(0).ToString & "_01.png")
                         PBox.Name = PBox.Name.Split("_"c).GetValue(0).ToString & "_01"
                     End If

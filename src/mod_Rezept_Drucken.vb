@@ -55,7 +55,7 @@ Module mod_Rezept_Drucken
     ''' </summary>
     Private Function RezeptPrinterName() As String
 
-        Dim strrStamp As String = My.Application.Info.DirectoryPath & "\data\printer.ini"
+        Dim strrStamp As String = My.Application.Info.DirectoryPath & "/data/printer.ini"
         Dim f As New FileInfo(strrStamp)
 
         Dim f_Printer As String = ""
@@ -88,7 +88,7 @@ Module mod_Rezept_Drucken
 
         ' Log file number 1 stays open past this method: PrintForm_PrintPage writes to it and
         ' closes it. Only the early exit below closes it here.
-        FileOpen(1, m_Data.VKPath & "\Printer.log", OpenMode.Output)
+        FileOpen(1, m_Data.VKPath & "/Printer.log", OpenMode.Output)
 
         ' Druckernamen ausgeben
         PrintLine(1, "[Namen der installierten Drucker]")
@@ -171,9 +171,9 @@ Module mod_Rezept_Drucken
         Try
             ' If Stempel.png cannot be loaded, img.png is used. If that also fails, the exception
             ' leaves this handler.
-            rrStempel = Image.FromFile(m_Data.ImgPath & "\Stempel.png")
+            rrStempel = Image.FromFile(m_Data.ImgPath & "/Stempel.png")
         Catch ex As Exception
-            rrStempel = Image.FromFile(m_Data.ImgPath & "\img.png")
+            rrStempel = Image.FromFile(m_Data.ImgPath & "/img.png")
         End Try
 
         ' Slot k+1 belongs to the k-th control of PreViewFrm.Controls(0), counting from 0, so the
