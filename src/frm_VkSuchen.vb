@@ -458,7 +458,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
         Dim Form_VK As New frm_VK(Me, Pat.IDVK, Pat.VKType)
         Form_VK.MdiParent = frm_MainMDI
         Form_VK.Show()
-
+        SetCaptionText(index)
 
     End Sub
 
