@@ -70,6 +70,8 @@ Public Class frm_MainMDI
                 DataAdapter.Fill(Table1)
             End If
         Next
+        ' The Orga 920 M reads on until no card is left, which empties cr.
+        cr = LetzteKarte
         OpenForm("frm_EGK")
         OpenForm("frm_VkSuchen")
         If Not IsNothing(obj_frmVKsuchen) Then obj_frmVKsuchen.FindCell(Pat.Letzte_IDVK)

@@ -8,6 +8,9 @@ Imports System.Xml
 ''' </summary>
 Module mod_VK
 
+    ''' <summary>The card stored last, which the card window shows.</summary>
+    Public LetzteKarte As CardRecord
+
     Public Sub CrDelete()
         cr = New CardRecord
         VK_Status.Flg_KVK_EGK = ""
@@ -122,6 +125,7 @@ Module mod_VK
         ' A new card has no patient yet, so its own IDVK numbers its archive folder.
         SaveDoc(IDVKTS, VK_Status.Flg_KVK_EGK, IDVK, cr.Ver_Versicherten_ID, cr.Per_Vorname, cr.Per_Nachname, cr.Kos_Kostentraegerkennung)
         Pat.Letzte_IDVK = IDVK
+        LetzteKarte = cr
     End Sub
 
     ''' <summary>
