@@ -11,7 +11,7 @@ Public Class frm_Rezept
     Private W1 As Integer
     Private Off As Integer
     Private Zoom As Decimal = 1
-    Private DTPFlg As Boolean = False
+    Private DTPFlg As Boolean = True
     Dim Kalender_Handler As EventHandler
     Private CtlColStamm As New LinkedList(Of Control)
     Dim OldWidth As Integer
@@ -785,7 +785,7 @@ Ende:
             Unfalltag.Visible = True
         End If
     End Sub
-    Private Sub DTP_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DTP.TextChanged
+    Private Sub DTP_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DTP.TextChanged, DTP.ValueChanged
         ' Picking a date marks Unfalltag as changed even before its text is updated.
         SetRcc(Unfalltag)
     End Sub

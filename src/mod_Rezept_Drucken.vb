@@ -268,7 +268,8 @@ Module mod_Rezept_Drucken
 
         Next
 
-        g.Dispose()
+        ' The Graphics belongs to the print controller, which ends the page with it: it is not
+        ' disposed here.
         ' Closes the log opened in PrintRezept. HasMorePages is never set, so this handler runs
         ' once per job.
         FileClose(1)
