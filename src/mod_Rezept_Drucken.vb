@@ -154,8 +154,10 @@ Module mod_Rezept_Drucken
 
     Private Sub PrintForm_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintForm.PrintPage
 
-        ' All slot coordinates are millimetres from this point on. Font sizes stay in points.
-        e.Graphics.PageUnit = GraphicsUnit.Millimeter
+        ' The slots are millimetres and are drawn in points (PtJeMm), as font sizes are:
+        ' libgdiplus places text in points whatever the PageUnit.
+        e.Graphics.PageUnit = GraphicsUnit.Point
+        Const PtJeMm As Single = 72 / 25.4
 
         PrintLine(1, "----------------------------------------------------------------------------------------------------------")
         PrintLine(1, "[Skalierung]")
@@ -246,11 +248,11 @@ Module mod_Rezept_Drucken
                 If InStr(PreViewFrm.Controls(0).Controls(i).Name, "01") Then
                     str = "X"
                     myFont = New Font("Arial", 16.0F)
-                    e.Graphics.DrawString(str, myFont, New SolidBrush(Color.Black), Left_mm(i + 1) + o_IncreasX, Top_mm(i + 1) + o_IncreasY)
+                    e.Graphics.DrawString(str, myFont, New SolidBrush(Color.Black), (Left_mm(i + 1) + o_IncreasX) * PtJeMm, (Top_mm(i + 1) + o_IncreasY) * PtJeMm)
                 Else
                     str = PreViewFrm.Controls(0).Controls(i).Text
                     myFont = New Font("Arial", 9.0F)
-                    e.Graphics.DrawString(str, myFont, New SolidBrush(Color.Black), New RectangleF(Left_mm(i + 1) + o_IncreasX, Top_mm(i + 1) + o_IncreasY, Width_mm(i + 1), Height_mm(i + 1)))
+                    e.Graphics.DrawString(str, myFont, New SolidBrush(Color.Black), New RectangleF((Left_mm(i + 1) + o_IncreasX) * PtJeMm, (Top_mm(i + 1) + o_IncreasY) * PtJeMm, Width_mm(i + 1) * PtJeMm, Height_mm(i + 1) * PtJeMm))
                     PrintLine(1, i & " " & c.Name & "  " & Left_mm(i + 1) + o_IncreasX & "  " & Top_mm(i + 1) + o_IncreasY)
                 End If
 
@@ -258,8 +260,8 @@ Module mod_Rezept_Drucken
                     Case "ArztStempel"
                         ' The stamp uses slot 17: 38 mm wide and 38 * 261 / 348 = 28.5 mm high,
                         ' which keeps a 348:261 aspect. CType to Int32 rounds 28.5 to 28.
-                        Dim p As New Point(CType((Left_mm(i + 1) + o_IncreasX), Int32), CType((Top_mm(i + 1) + o_IncreasY), Int32))
-                        Dim r As New Rectangle(p.X, p.Y, CType(Width_mm(i + 1), Int32), CType(Height_mm(i + 1), Int32))
+                        Dim p As New Point(CType((Left_mm(i + 1) + o_IncreasX) * PtJeMm, Int32), CType((Top_mm(i + 1) + o_IncreasY) * PtJeMm, Int32))
+                        Dim r As New Rectangle(p.X, p.Y, CType(Width_mm(i + 1) * PtJeMm, Int32), CType(Height_mm(i + 1) * PtJeMm, Int32))
                         g.DrawImage((rrStempel), r)
                 End Select
             End If

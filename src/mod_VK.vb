@@ -210,10 +210,14 @@ Module mod_VK
     End Function
 
     ''' <summary>
-    ''' Fills the text boxes of frm_VK from the tbl_VK row IDVK by their names.
+    ''' Fills the text boxes of frm_VK from the tbl_VK row IDVK by their names and shows the tab
+    ''' control of the card type.
     ''' </summary>
     Public Sub LoadDataVK(ByVal KartenTyp As String, ByVal IDVK As Long, ByVal TxtBoxCol As LinkedList(Of Control))
-        ' The lists end with the two TabControls, which are not columns.
+        ' The lists end with the two TabControls (named "KVK" and "eGK"), which are not columns.
+        For Each Karte As TabControl In TxtBoxCol.OfType(Of TabControl)
+            Karte.Visible = (Karte.Name = KartenTyp)
+        Next
         Dim TxtBoxen As New LinkedList(Of Control)(TxtBoxCol.OfType(Of TextBox))
         LoadDataEGK(IDVK, TxtBoxen, New LinkedList(Of Control), New LinkedList(Of Control))
     End Sub

@@ -89,6 +89,12 @@ Public Class ArbeitTests
         Assert.False(Details.Controls("KVK").Visible)
         Assert.Equal("A222222222", TxtBoxCol_eGK.Where(Function(c) c.Name = "Ver_Versicherten_ID").First.Text)
         Assert.Equal("07.03.75", TxtBoxCol_eGK.Where(Function(c) c.Name = "Per_Geburtsdatum").First.Text)
+
+        ' Moving to a KVK while the details are open shows its tab instead.
+        Taste(Suchen.Controls.OfType(Of TextBox).First, Keys.Up)
+        Assert.True(Details.Controls("KVK").Visible)
+        Assert.False(Details.Controls("eGK").Visible)
+        Assert.Equal("Adam", TxtBoxCol_KVK.Where(Function(c) c.Name = "Per_Nachname").First.Text)
     End Sub
 
     <Fact>
@@ -178,10 +184,14 @@ Public Class ArbeitTests
         Do Until (Directory.Exists(Ablage) AndAlso Directory.GetFiles(Ablage, "*.pdf").Length > Vorher) OrElse Now > Bis
             Pump(500)
         Loop
-        Assert.True(Directory.GetFiles(Ablage, "*.pdf").Length > Vorher)
+        Pump(1000)
+        Dim Pdf As String = Directory.GetFiles(Ablage, "*.pdf").OrderBy(Function(f) File.GetLastWriteTime(f)).Last()
+        Dim Text As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & Pdf & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim Inhalt As String = Text.StandardOutput.ReadToEnd()
+        Assert.Contains("Druckmann", Inhalt)
+        Assert.Contains("Novaminsulfon 500", Inhalt)
         Dim Log As String = File.ReadAllText(m_Data.VKPath & "/Printer.log")
         Assert.Contains("[Namen des Standarddruckers]" & vbLf & "PDF", Log.Replace(vbCrLf, vbLf))
-        Assert.Contains("Rezept1", Log)
     End Sub
 
     <Fact>
