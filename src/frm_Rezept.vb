@@ -444,6 +444,8 @@ Public Class frm_Rezept
         Next ctl
 
 Ende:
+        ' Mono raises no ResizeEnd for an MDI child the user resizes, only Resize when the drag ends.
+        AddHandler Me.Resize, AddressOf frm_Rezept_ResizeEnd
 
     End Sub
 

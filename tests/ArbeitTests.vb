@@ -161,6 +161,24 @@ Public Class ArbeitTests
     End Sub
 
     <Fact>
+    Public Sub ResizingKeepsFourToThreeAndMovesEveryField()
+        Suche(KarteSpeichern("KVK", "123456789", "Müller", "Jürgen"))
+        CType(Child("WinAppEGK.frm_EGK_0").Controls("frm_Rezept"), Button).PerformClick()
+        Pump()
+        Dim Rezept As Form = Child("WinAppEGK.frm_Rezept_0")
+        Dim Zeile As Control = Feld(Rezept, "Rezept1")
+        ' As Mono ends a drag of the window's corner: one Resize.
+        Rezept.Size = New Size(840, 600)
+        Pump()
+        Dim Breite As Integer = Rezept.Width
+        Assert.NotEqual(696, Breite)
+        Assert.InRange(Rezept.Height, Breite * 3 \ 4 - 1, Breite * 3 \ 4 + 1)
+        Dim Platz As Integer = Zeile.Parent.Controls.IndexOf(Zeile) + 1
+        Assert.InRange(Zeile.Left, Rezept_Left(Platz) * Breite \ 580 - 1, Rezept_Left(Platz) * Breite \ 580 + 1)
+        Assert.InRange(Zeile.Top, Rezept_Top(Platz) * Breite \ 580 - 1, Rezept_Top(Platz) * Breite \ 580 + 1)
+    End Sub
+
+    <Fact>
     Public Sub WithoutPrescriptionTheLastOneIsNotFound()
         Suche(KarteSpeichern("KVK", "123456789", "Müller", "Jürgen"))
         Menue("&Rezept", "&Letztes Rezept")
