@@ -228,6 +228,8 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
         Pat.Per_Nachname = Dat_Grid.Rows(index).Cells("Nachname").Value.ToString
         Pat.Per_Vorname = Dat_Grid.Rows(index).Cells("Vorname").Value.ToString
         Me.Text = "   " & TxtFieldTrim(Dat_Grid.Rows(index).Cells("Nr").Value.ToString) & "   " & TxtFieldTrim(Dat_Grid.Rows(index).Cells("Nachname").Value.ToString) & ", " & TxtFieldTrim(Dat_Grid.Rows(index).Cells("Vorname").Value.ToString) & "   ist ausgewählt"
+        ' Mono paints an MDI child's new caption only when its frame style is set.
+        Me.FormBorderStyle = Me.FormBorderStyle
 
     End Sub
 
