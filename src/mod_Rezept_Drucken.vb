@@ -259,7 +259,7 @@ Module mod_Rezept_Drucken
                 Select Case c.Name
                     Case "ArztStempel"
                         ' The stamp uses slot 17: 38 mm wide and 38 * 261 / 348 = 28.5 mm high,
-                        ' which keeps a 348:261 aspect. CType to Int32 rounds 28.5 to 28.
+                        ' which keeps a 348:261 aspect.
                         Dim p As New Point(CType((Left_mm(i + 1) + o_IncreasX) * PtJeMm, Int32), CType((Top_mm(i + 1) + o_IncreasY) * PtJeMm, Int32))
                         Dim r As New Rectangle(p.X, p.Y, CType(Width_mm(i + 1) * PtJeMm, Int32), CType(Height_mm(i + 1) * PtJeMm, Int32))
                         g.DrawImage((rrStempel), r)
