@@ -36,6 +36,14 @@ Public Class ArbeitTests
         Return Rezept.Controls(0).Controls(Name)
     End Function
 
+    ''' <summary>A new prescription for a KVK of this surname, opened by the card window's button.</summary>
+    Private Function NeuesRezept(ByVal Nachname As String) As Form
+        Suche(KarteSpeichern("KVK", "123456789", Nachname, "Jürgen"))
+        CType(Child("WinAppEGK.frm_EGK_0").Controls("frm_Rezept"), Button).PerformClick()
+        Pump()
+        Return Child("WinAppEGK.frm_Rezept_0")
+    End Function
+
     <Fact>
     Public Sub TypingFiltersBySurnameOrNumber()
         KarteSpeichern("KVK", "111111111", "Müller", "Jürgen")
@@ -123,10 +131,7 @@ Public Class ArbeitTests
 
     <Fact>
     Public Sub APrescriptionIsFilledSavedAndShownAgain()
-        Suche(KarteSpeichern("KVK", "123456789", "Müller", "Jürgen"))
-        CType(Child("WinAppEGK.frm_EGK_0").Controls("frm_Rezept"), Button).PerformClick()
-        Pump()
-        Dim Rezept As Form = Child("WinAppEGK.frm_Rezept_0")
+        Dim Rezept As Form = NeuesRezept("Müller")
         Assert.Equal("AOK Bayern", Feld(Rezept, "Kos_Name").Text)
         Assert.Equal("Hauptstraße 1", Feld(Rezept, "Str_Strasse").Text)
         Assert.Equal("07.03.75", Feld(Rezept, "Per_Geburtsdatum").Text)
@@ -162,10 +167,7 @@ Public Class ArbeitTests
 
     <Fact>
     Public Sub ResizingKeepsFourToThreeAndMovesEveryField()
-        Suche(KarteSpeichern("KVK", "123456789", "Müller", "Jürgen"))
-        CType(Child("WinAppEGK.frm_EGK_0").Controls("frm_Rezept"), Button).PerformClick()
-        Pump()
-        Dim Rezept As Form = Child("WinAppEGK.frm_Rezept_0")
+        Dim Rezept As Form = NeuesRezept("Müller")
         Dim Zeile As Control = Feld(Rezept, "Rezept1")
         ' As Mono ends a drag of the window's corner: one Resize.
         Rezept.Size = New Size(840, 600)
@@ -190,10 +192,7 @@ Public Class ArbeitTests
     Public Sub APrescriptionIsPrintedToTheDefaultPrinter()
         Dim Ablage As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) & "/PDF"
         Dim Vorher As Integer = If(Directory.Exists(Ablage), Directory.GetFiles(Ablage, "*.pdf").Length, 0)
-        Suche(KarteSpeichern("KVK", "123456789", "Druckmann", "Doris"))
-        CType(Child("WinAppEGK.frm_EGK_0").Controls("frm_Rezept"), Button).PerformClick()
-        Pump()
-        Feld(Child("WinAppEGK.frm_Rezept_0"), "Rezept1").Text = "Novaminsulfon 500"
+        Feld(NeuesRezept("Druckmann"), "Rezept1").Text = "Novaminsulfon 500"
         ' The window printed is the one last active.
         PreViewFrm = Child("WinAppEGK.frm_Rezept_0")
         Menue("&Rezept", "&Drucken")
