@@ -410,6 +410,9 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
             Sort = Where2 & ", Vorname"
         End If
 
+        ' A new filter starts from the first row: under Mono a selected row past the end of the
+        ' filtered list leaves the grid showing the old rows.
+        If BindingSource.Filter <> Filter & " LIKE '" & SqlText(Tmp_Suchen) & "%' " Then BindingSource.Position = 0
         ' SqlText doubles single quotes so that a name like O'Neil does not end the quoted filter
         ' value early.
         BindingSource.Filter = Filter & " LIKE '" & SqlText(Tmp_Suchen) & "%' "

@@ -29,7 +29,7 @@ Public Class ArbeitTests
 
     ''' <summary>The surnames that the list shows.</summary>
     Private Function Namen(ByVal Suchen As Form) As String()
-        Return CType(Liste(Suchen).DataSource, BindingSource).Cast(Of DataRowView).Select(Function(r) CStr(r("Nachname"))).ToArray
+        Return Liste(Suchen).Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Nachname").Value)).ToArray
     End Function
 
     Private Function Feld(ByVal Rezept As Form, ByVal Name As String) As Control

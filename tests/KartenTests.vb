@@ -97,6 +97,25 @@ Public Class KartenTests
     End Sub
 
     <Fact>
+    Public Sub CardsReadWhileTheSearchIsOpenAreSelectedAndFiltered()
+        KarteSpeichern("KVK", "111111111", "Adam", "Anton")
+        Menue("&Karte", "S&uchen")
+        File.WriteAllText(Path.Combine(KartenOrdner, "KVK.txt"), KVK)
+        Menue("&Karte", "&Orga 920 M lesen")
+        File.Delete(Path.Combine(KartenOrdner, "KVK.txt"))
+        EgkEinlegen(False)
+        Menue("&Karte", "&SDIO 11 lesen")
+        Dim Suchen As Form = Child("WinAppEGK.frm_VkSuchen_0")
+        Dim Namen = Function() Suchen.Controls.OfType(Of DataGridView).Single.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Nachname").Value)).ToArray
+        Assert.Equal({"Adam", "Müller-Öß", "Schäfer"}, Namen())
+        Assert.Equal("Schäfer", Pat.Per_Nachname)
+
+        Tippen(Suchen.Controls.OfType(Of TextBox).First, "Mü")
+        Assert.Equal({"Müller-Öß"}, Namen())
+        Assert.Equal("Müller-Öß", Pat.Per_Nachname)
+    End Sub
+
+    <Fact>
     Public Sub OrgaWithoutCardAsksForOneAndGivesUpWhenTheQuestionIsClosed()
         Dim Frage As String = ""
         Dim Schliessen As New Timer With {.Interval = 500, .Enabled = True}
