@@ -144,7 +144,8 @@ Module Rechnung
                     .Range("C9").Value = Trim(rs.Fields("Per_Titel").Value.ToString & " " &
                                                rs.Fields("Per_Vorname").Value.ToString & " " &
                                                rs.Fields("Per_Nachname").Value.ToString) & " "
-                    .Range("F9").Value = Format(CDate(rs.Fields("Per_Geburtsdatum").Value.ToString), "dd.MM.yy")
+                    ' An empty birth date leaves its cell empty.
+                    If rs.Fields("Per_Geburtsdatum").Value.ToString <> "" Then .Range("F9").Value = Format(CDate(rs.Fields("Per_Geburtsdatum").Value.ToString), "dd.MM.yy")
                     .Range("C10").Value = Trim(rs.Fields("Str_Strasse").Value.ToString & " " & rs.Fields("Str_Hausnummer").Value.ToString)
                     .Range("C11").Value = Trim(rs.Fields("Str_Postleitzahl").Value.ToString) & " " & Trim(rs.Fields("Str_Ort").Value.ToString)
 
@@ -160,7 +161,7 @@ Module Rechnung
         rs = Nothing
         cn = Nothing
     End Sub
-    Private Sub objWorkbook_BeforeClose(ByRef Cancel As Boolean)
+    Private Sub objWorkbook_BeforeClose(ByRef Cancel As Boolean) Handles objWorkbook.BeforeClose
         Dim mbox As String
         Select Case ExcelVersion
             Case 90

@@ -311,6 +311,16 @@ Public Class frm_Orgin
             If Me.Focused Then Exit Sub
             Me.Image = Me.Image_1
         End Sub
+        ''' <summary>
+        ''' The two images read from file are released with the button.
+        ''' </summary>
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            MyBase.Dispose(disposing)
+            If disposing AndAlso Not IsNothing(Me.Image_1) Then
+                Me.Image_1.Dispose()
+                Me.Image_2.Dispose()
+            End If
+        End Sub
 
     End Class
 

@@ -44,15 +44,25 @@ Public Class frm_Rezept
         rsArzt.Source = "SELECT * FROM tbl_ArztSt"
         rsArzt.Open()
 
-        If rsArzt.RecordCount = 0 Then
+        ' Each computer and user has a row of its own (SetArztStempel); the rows of the others are
+        ' passed over.
+        Do Until rsArzt.EOF
+            If "" & rsArzt.Fields("ComputerName").Value = mod_NetWork.ComputerName And "" & rsArzt.Fields("UserName").Value = mod_NetWork.NetworkUserID Then Exit Do
+            rsArzt.MoveNext()
+        Loop
+        If rsArzt.EOF Then
+            rsArzt.Close()
+            cnArzt.Close()
             Exit Sub
         End If
 
         ' Setting these texts raises TextChanged, which queues both boxes in
         ' TextBoxCollection_Save. Closing the form then writes a record whenever tbl_ArztSt has a
-        ' row. An empty table leaves both numbers blank.
+        ' row of this computer and user. Without one both numbers stay blank.
         Me.BetrNr.Text = CStr(rsArzt.Fields("BetrNr").Value)
         Me.ArztNr.Text = CStr(rsArzt.Fields("ArztNr").Value)
+        rsArzt.Close()
+        cnArzt.Close()
 
     End Sub
 
@@ -140,7 +150,8 @@ Public Class frm_Rezept
                 End Select
 
             Next ctl
-            If BtnWert > 0 Then
+            ' After a click on a box the value is written even when no box is left checked.
+            If BtnWert > 0 Or rcc Then
                 rs.Fields("BtnWert").Value = BtnWert
             End If
 
@@ -582,6 +593,7 @@ Ende:
         '' Marker das etw verändert wurde
         rcc = True
 
+        Dim Bild As Image = PB.Image
         With PB
             ' The name suffix 00 or 01 is the only record of whether a box is checked. The image
             ' file is picked by the same name, so rz<n>_00.png and rz<n>_01.png must both exist in
@@ -595,6 +607,8 @@ Ende:
 
             End If
         End With
+        ' The picture replaced is released.
+        Bild.Dispose()
 
     End Sub
 

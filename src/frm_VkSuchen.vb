@@ -305,6 +305,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
                                 obj_MainMDI.MdiChildren(r).Close()
                         End Select
                     Next
+                    Connect.Close()
                     Me.Close()
                     Exit Select
                 End If

@@ -12,10 +12,10 @@ Module mod_AccessMDB
     Public Provider As String = "Provider=Microsoft.Jet.OLEDB.4.0;"
     Dim db As ADODB.Connection
     ''' <summary>
-    ''' Holds the password the file currently has. setPW reads it to open the file and replaces it
-    ''' only after a successful change.
+    ''' Holds the password the file currently has, from the setting Kennwort in the program's
+    ''' .config. setPW reads it to open the file and replaces it only after a successful change.
     ''' </summary>
-    Public Kennwort As String = "neu1"
+    Public Kennwort As String = Configuration.ConfigurationManager.AppSettings("Kennwort")
     ''' <summary>
     ''' In CreateTable this holds a connection string, not an SQL statement.
     ''' </summary>
@@ -38,12 +38,13 @@ Module mod_AccessMDB
         NewDB = New ADODB.Connection
         ' The connection has to carry the password the file has now. With any other value Open
         ' throws, and neither the file nor Kennwort changes.
-        NewDB.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=D:\Projekte\VB2008\WinRezDemo\WinAppEgk\bin\data\FrmPar.mdb;Jet OLEDB:Database Password=" & Kennwort
+        NewDB.ConnectionString = Provider & "Data Source=" & m_Data.FrmParMDB & ";Jet OLEDB:Database Password=" & Kennwort
         ' Jet changes a database password only on an exclusive connection. If any other connection
         ' has the file open, Open fails here and nothing is changed.
         NewDB.Mode = ADODB.ConnectModeEnum.adModeShareExclusive
         NewDB.Open()
-        NewPW = "neu2"
+        ' The new password comes from the setting NeuesKennwort in the program's .config.
+        NewPW = Configuration.ConfigurationManager.AppSettings("NeuesKennwort")
         ' Jet takes the new password first and the old one second, so swapping them makes the
         ' statement fail because the old value would not match the file. Both are spliced in as
         ' bare words, so each must be one token with no spaces.
@@ -72,6 +73,7 @@ Module mod_AccessMDB
                       "Password=" & KennWort & ";"
         ' The file has no tables yet; CreateTable adds them over its own connection.
         cat.Create(ConnStr)
+        cat.ActiveConnection.Close()
     End Sub
     ''' <summary>
     ''' Opens the file with the given password and appends all nine tables to it. Each table can be

@@ -66,6 +66,7 @@ Module mod_DocManager
         FileClose(1)
 
     End Select
+    SaveDoc = True
   End Function
   Public Function LoadDocImage(ByVal IDVKTS As Long, ByVal IDPat As Long, ByVal ImgType As String) As String
     Select Case ImgType

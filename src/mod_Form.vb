@@ -462,9 +462,9 @@ Module mod_Form
                                             cr.Kos_Name & vbLf & vbCr & cr.Kos_Kostentraegerkennung & "                                     " & cr.Ver_Versicherten_ID
                             Case "Per_Data_02"
                                 Dim geb As String
-                                ' CDate throws if the stored birth date is not a valid date. For
-                                ' example, 7 March 1980 is shown as "07.03.80".
-                                geb = Format(CDate(cr.Per_Geburtsdatum), "dd.MM.yy")
+                                ' CDate throws if the stored birth date is not a valid date; an empty
+                                ' one stays empty. For example, 7 March 1980 is shown as "07.03.80".
+                                If cr.Per_Geburtsdatum <> "" Then geb = Format(CDate(cr.Per_Geburtsdatum), "dd.MM.yy")
                                 ctrl.Text = "geb:          " & geb & vbLf & vbCr & vbLf & vbCr & _
                                             "gültig bis: " & cr.Zus_Gueltig_bis
                         End Select

@@ -109,8 +109,9 @@ Module mod_Rezept
                 For Each PBox In BtnCollection
 
                     z = z + 1
-                    ' A null BtnWert counts as 0, so no button is selected.
-                    If IsDBNull(Recordset.Fields("BtnWert").Value) Then
+                    ' A null BtnWert, or no prescription found, counts as 0, so no button is
+                    ' selected.
+                    If Recordset.RecordCount = 0 OrElse IsDBNull(Recordset.Fields("BtnWert").Value) Then
                         BtnWert = 0
                     Else
                         BtnWert = Recordset.Fields("BtnWert").Value
@@ -119,8 +120,11 @@ Module mod_Rezept
                     ' button as bit 0. BtnWert 5 (binary 101) selects the first and third buttons.
                     ' Buttons whose bit is clear keep their current image and name.
                     If (CLng(BtnWert) And 2 ^ z) <> 0 Then
+                        Dim Bild As Image = PBox.Image
                         PBox.Image = Image.FromFile(m_Data.ImgPath & "/" & _
                             PBox.Name.Split("_"c).GetValue(0).ToString & "_01.png")
+                        ' The picture replaced is released.
+                        Bild.Dispose()
                         ' The name carries the selected state. A button named "Btn3_00" loads
                         ' ImgPath/Btn3_01.png and is renamed "Btn3_01". Only the part before the
                         ' first underscore is kept.
@@ -173,10 +177,11 @@ Module mod_Rezept
                 Pat.IDRezept = FindRezept
             Else
 
-                ' When nothing matches, a message is shown and 0 is returned. Pat.IDRezept keeps
-                ' its previous value.
+                ' When nothing matches, a message is shown and 0 is returned, and there is no
+                ' current prescription.
                 MsgBox("Keine Daten gefunden!", MsgBoxStyle.Exclamation)
                 FindRezept = 0
+                Pat.IDRezept = 0
             End If
         End With
 
@@ -264,7 +269,7 @@ Module mod_Rezept
                 For Each PBox In BtnCollection
 
                     z = z + 1
-                    If IsDBNull(Recordset.Fields("BtnWert").Value) Then
+                    If Recordset.RecordCount = 0 OrElse IsDBNull(Recordset.Fields("BtnWert").Value) Then
                         BtnWert = 0
                     Else
                         BtnWert = Recordset.Fields("BtnWert").Value

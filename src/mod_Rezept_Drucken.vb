@@ -62,7 +62,7 @@ Module mod_Rezept_Drucken
 
         If f.Exists Then
 
-            Dim f_Stream As FileStream = New FileStream(strrStamp, FileMode.Open)
+            Dim f_Stream As FileStream = New FileStream(strrStamp, FileMode.Open, FileAccess.Read)
             Dim f_StrmRdr As StreamReader = New StreamReader(f_Stream)
 
             Dim s As String = ""
@@ -87,7 +87,7 @@ Module mod_Rezept_Drucken
     Public Sub PrintRezept()
 
         ' Log file number 1 stays open past this method: PrintForm_PrintPage writes to it and
-        ' closes it. Only the early exit below closes it here.
+        ' closes it. Only the early exit and a failed print below close it here.
         FileOpen(1, m_Data.VKPath & "/Printer.log", OpenMode.Output)
 
         ' Druckernamen ausgeben
@@ -139,13 +139,17 @@ Module mod_Rezept_Drucken
             PrintLine(1, "Rand             = " + .DefaultPageSettings.Margins.ToString)
             PrintLine(1, "Auflösung        = " + .DefaultPageSettings.PrinterResolution.ToString)
 
-            ' The printer must be set before Print, which raises PrintForm_PrintPage.
-            .DefaultPageSettings.PrinterSettings.PrinterName = m_StdDrucker
-            .DocumentName = "Rezept " + Pat.IDRezept.ToString
+            ' The printer must be set before Print, which raises PrintForm_PrintPage. A printer that
+            ' cannot be used (Mono: already when its name is set) is reported, the log closed, and
+            ' the default printer (m_pd's) set again, whose paper sizes the next print lists.
             Try
+                .DefaultPageSettings.PrinterSettings.PrinterName = m_StdDrucker
+                .DocumentName = "Rezept " + Pat.IDRezept.ToString
                 .Print()
             Catch ex As Exception
-
+                FileClose(1)
+                .PrinterSettings.PrinterName = m_pd.PrinterSettings.PrinterName
+                MsgBox("Das Rezept wurde nicht gedruckt!" & vbCr & ex.Message, MsgBoxStyle.Exclamation, "Hinweis")
             End Try
             .Dispose()
         End With
@@ -247,12 +251,14 @@ Module mod_Rezept_Drucken
                 ' anywhere is printed as an "X" mark instead of its text.
                 If InStr(PreViewFrm.Controls(0).Controls(i).Name, "01") Then
                     str = "X"
+                    myFont.Dispose()
                     myFont = New Font("Arial", 16.0F)
-                    e.Graphics.DrawString(str, myFont, New SolidBrush(Color.Black), (Left_mm(i + 1) + o_IncreasX) * PtJeMm, (Top_mm(i + 1) + o_IncreasY) * PtJeMm)
+                    e.Graphics.DrawString(str, myFont, Brushes.Black, (Left_mm(i + 1) + o_IncreasX) * PtJeMm, (Top_mm(i + 1) + o_IncreasY) * PtJeMm)
                 Else
                     str = PreViewFrm.Controls(0).Controls(i).Text
+                    myFont.Dispose()
                     myFont = New Font("Arial", 9.0F)
-                    e.Graphics.DrawString(str, myFont, New SolidBrush(Color.Black), New RectangleF((Left_mm(i + 1) + o_IncreasX) * PtJeMm, (Top_mm(i + 1) + o_IncreasY) * PtJeMm, Width_mm(i + 1) * PtJeMm, Height_mm(i + 1) * PtJeMm))
+                    e.Graphics.DrawString(str, myFont, Brushes.Black, New RectangleF((Left_mm(i + 1) + o_IncreasX) * PtJeMm, (Top_mm(i + 1) + o_IncreasY) * PtJeMm, Width_mm(i + 1) * PtJeMm, Height_mm(i + 1) * PtJeMm))
                     PrintLine(1, i & " " & c.Name & "  " & Left_mm(i + 1) + o_IncreasX & "  " & Top_mm(i + 1) + o_IncreasY)
                 End If
 
@@ -269,6 +275,8 @@ Module mod_Rezept_Drucken
             i += 1
 
         Next
+        myFont.Dispose()
+        rrStempel.Dispose()
 
         ' The Graphics belongs to the print controller, which ends the page with it: it is not
         ' disposed here.

@@ -108,11 +108,11 @@ Module mod_ctApi_Orga920M
                     If objProperty.Name.ToString = "Name" Then
                         If InStr(objProperty.Value.ToString, "ORGA 900 USB") Then
                             Dim T As String = objProperty.Value.ToString
-                            ' Takes the character before the last one of the port name, e.g. a
-                            ' name ending in "(COM3)" gives 3, so only single-digit ports work. If
-                            ' several devices match, the last one wins. A failed CInt or a Nothing
-                            ' value is swallowed by the Try, leaving pn unchanged.
-                            pn = CInt(T.Substring(T.Length - 2, 1))
+                            ' Takes the number between the last "COM" and the closing bracket, e.g.
+                            ' a name ending in "(COM12)" gives 12. If several devices match, the
+                            ' last one wins. A failed CInt or a Nothing value is swallowed by the
+                            ' Try, leaving pn unchanged.
+                            pn = CInt(T.Substring(T.LastIndexOf("COM") + 3).TrimEnd(")"c))
                         End If
                     End If
                 Catch ex As Exception
@@ -172,6 +172,7 @@ Module mod_ctApi_Orga920M
                 GoTo RcError
             End If
 
+            StrTmp = ""
             For i = 0 To lenr
                 StrTmp = StrTmp & Chr(response(i))
             Next
@@ -560,7 +561,8 @@ Module mod_ctApi_Orga920M
                                     End If
                                 End If
                                 Do
-                                    If Microsoft.VisualBasic.Timer - tTime >= 0.5 Then Exit Do
+                                    ' Timer starts again from 0 at midnight.
+                                    If Microsoft.VisualBasic.Timer - tTime >= 0.5 Or Microsoft.VisualBasic.Timer < tTime Then Exit Do
                                     Application.DoEvents() '' Nachrichten-Loop
 
                                 Loop
@@ -606,7 +608,7 @@ Module mod_ctApi_Orga920M
                                     Application.DoEvents()
                                     tTime = Microsoft.VisualBasic.Timer
                                     Do
-                                        If Microsoft.VisualBasic.Timer - tTime >= 4 Then Exit Do
+                                        If Microsoft.VisualBasic.Timer - tTime >= 4 Or Microsoft.VisualBasic.Timer < tTime Then Exit Do
                                         Application.DoEvents() '' Nachrichten-Loop
                                     Loop
                                     frm_MsgKarteEinsteckenClose()
@@ -675,6 +677,8 @@ Module mod_ctApi_Orga920M
                     ' VK.XMLCounter.
                     RccCounter += 1
                     VK.XMLCounter = RccCounter
+                    ' At least one card was read.
+                    Read_VK_Orga920M = True
 
                 Case Else '' andere Status
                     GoTo RErr

@@ -304,7 +304,7 @@ Module mod_ctApi_SDIO11
                         lenZip_PD = 0
                         lenZip_VD = 0
                         lenZip_GVD = 0
-                        Exit Function
+                        GoTo Errorhandler
                     Else
                         If response(7) = 255 And response(6) = 255 And response(5) = 255 And response(4) = 255 Then
                             lenZip_PD = response(3) + (response(2) * 256) - (response(1) + (response(0) * 256))
@@ -379,6 +379,8 @@ Module mod_ctApi_SDIO11
             End Select
 
             Save_VKRcc()
+            ' A card was read.
+            Read_VK_SDIO11 = VK_Status.Flg_KVK_EGK <> ""
 Errorhandler:
             ret = CT_close(ctn)
 

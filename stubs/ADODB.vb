@@ -61,11 +61,13 @@ Namespace Global.ADODB
         Public Property Source As String
         Private rows As DataTable
         Private current As DataRow
+        Private position As Integer
 
         ''' <summary>A SELECT loads all its rows and makes the first one current; any other statement is run.</summary>
         Public Sub Open()
             If Jet.IsSelect(Source) Then
                 rows = Jet.Query(ActiveConnection.Db, Source)
+                position = 0
                 current = If(rows.Rows.Count > 0, rows.Rows(0), Nothing)
             Else
                 Jet.Run(ActiveConnection.Db, Source)
@@ -77,6 +79,18 @@ Namespace Global.ADODB
                 Return rows.Rows.Count
             End Get
         End Property
+
+        ''' <summary>True once MoveNext has passed the last record, and at once for no records.</summary>
+        Public ReadOnly Property EOF As Boolean
+            Get
+                Return position >= rows.Rows.Count
+            End Get
+        End Property
+
+        Public Sub MoveNext()
+            position += 1
+            current = If(EOF, Nothing, rows.Rows(position))
+        End Sub
 
         Public ReadOnly Property Fields(Name As String) As Field
             Get

@@ -16,9 +16,11 @@ Namespace Global.ADOX
         Public Property ActiveConnection As ADODB.Connection
         Public ReadOnly Property Tables As New Tables(Me)
 
-        ''' <summary>Creates the database file with the password of the connection string.</summary>
+        ''' <summary>Creates the database file with the password of the connection string, and opens it.</summary>
         Public Sub Create(ConnectString As String)
             Jet.Create(ConnectString)
+            ActiveConnection = New ADODB.Connection
+            ActiveConnection.Open(ConnectString)
         End Sub
     End Class
 

@@ -27,6 +27,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
     Public Class Workbook
         Private ReadOnly Book As XLWorkbook
         Public Saved As Boolean
+        ''' <summary>Excel raises it when the user closes the workbook; the stand-in has no window to close.</summary>
+        Public Event BeforeClose(ByRef Cancel As Boolean)
 
         Friend Sub New(ByVal Book As XLWorkbook)
             Me.Book = Book

@@ -5,9 +5,12 @@
  *
  * The inserted card comes from the folder named by CTAPI_CARD:
  *   KVK.txt              -> KVK (memory card): lines "tag=value", hex tag 80..90, value UTF-8
- *   EF_PD.xml, EF_VD.xml -> eGK (processor card), EF_GVD.xml optional
+ *   EF_PD.xml, EF_VD.xml -> eGK (processor card), EF_GVD.xml optional; an
+ *                           empty EF_VD.xml gives an empty EF.VD
  * It is taken when REQUEST ICC looks for a card and stays in until EJECT ICC;
- * after that there is no card until the next CT_init.
+ * after that there is no card until the next CT_init. A terminal stays open
+ * from CT_init to CT_close. The Orga 920 M answers only at its serial port,
+ * the one named "ORGA 900 USB (COMn)" in WMI_SERIALPORTS.
  */
 #include <stdio.h>
 #include <stdlib.h>
@@ -29,6 +32,7 @@ typedef short ADDR;             /* dad, sad: Short */
 #define OK 0
 #define ERR_INVALID -1
 #define ERR_CT -8
+#define ERR_TRANS -10
 #define ERR_MEMORY -11
 
 enum { NO_CARD, KVK, EGK };
@@ -202,6 +206,8 @@ static int load_egk(const char *dir)
     } else
         memset(p + 4, 0xFF, 4);
     memcpy(p + 8, zvd, zn_vd);
+    if (!nvd)
+        ef[1].size = 0;
 
     ef[2].sfi = 0x0C;
     ef[2].size = 25;
@@ -332,6 +338,15 @@ static int icc(const unsigned char *c, int lenc)
 
 signed char CT_init(CTN ctn, CTN pn)
 {
+#ifdef ORGA
+    const char *ports = getenv("WMI_SERIALPORTS");
+    const char *port = ports ? strstr(ports, "ORGA 900 USB (COM") : NULL;
+
+    if (!port || atoi(port + strlen("ORGA 900 USB (COM")) != pn)
+        return ERR_TRANS;
+#endif
+    if (opened)
+        return ERR_INVALID;
     unload_card();
     ejected = 0;
     opened = 1;

@@ -163,6 +163,27 @@ Public Class ArbeitTests
         Assert.NotNull(Feld(Rezept, "rz1_01"))
         Assert.NotNull(Feld(Rezept, "rz3_01"))
         Assert.NotNull(Feld(Rezept, "rz2_00"))
+
+        ' Unticking every box is saved too.
+        Ereignis(Feld(Rezept, "rz1_01"), "OnClick", EventArgs.Empty)
+        Ereignis(Feld(Rezept, "rz3_01"), "OnClick", EventArgs.Empty)
+        Rezept.Close()
+        Pump()
+        Assert.Equal(0, Zeilen("SELECT * FROM tbl_Rezept").Fields("BtnWert").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ANewPrescriptionTakesTheStampNumbersOfThisComputerAndUser()
+        Dim rs = Zeilen("SELECT * FROM tbl_ArztSt")
+        For Each Stempel In {({"Empfang", "anna", "111111111"}), ({Environment.MachineName, Environment.UserName, "222222222"})}
+            rs.AddNew()
+            rs.Fields("ComputerName").Value = Stempel(0)
+            rs.Fields("UserName").Value = Stempel(1)
+            rs.Fields("BetrNr").Value = Stempel(2)
+            rs.Fields("ArztNr").Value = Stempel(2)
+            rs.Update()
+        Next
+        Assert.Equal("222222222", Feld(NeuesRezept("Müller"), "BetrNr").Text)
     End Sub
 
     <Fact>
@@ -212,6 +233,17 @@ Public Class ArbeitTests
     End Sub
 
     <Fact>
+    Public Sub APrinterThatCannotBeUsedIsReported()
+        File.WriteAllText(Path.GetDirectoryName(m_Data.FrmParMDB) & "/printer.ini", "Rezept_Printer=Keiner" & vbLf)
+        NeuesRezept("Druckmann")
+        PreViewFrm = Child("WinAppEGK.frm_Rezept_0")
+        Menue("&Rezept", "&Drucken")
+        Menue("&Rezept", "&Drucken")
+        Assert.Equal(2, Meldungen.Count)
+        Assert.All(Meldungen, Sub(m) Assert.StartsWith("Das Rezept wurde nicht gedruckt!", m))
+    End Sub
+
+    <Fact>
     Public Sub EachInvoiceIsAWorkbookWithTheCardsHeaderAndItsOwnNumber()
         Suche(KarteSpeichern("KVK", "123456789", "Müller", "Jürgen"))
         Menue("R&echnung")
@@ -229,6 +261,15 @@ Public Class ArbeitTests
                 Assert.Equal({"108310400", "123456789", "1000"}, {Blatt.Cell("C12").GetString, Blatt.Cell("D12").GetString, Blatt.Cell("E12").GetString})
             End Using
         Next
+
+        ' A card without birth date leaves its cell empty.
+        Dim rs = Zeilen("SELECT * FROM tbl_VK")
+        rs.Fields("Per_Geburtsdatum").Value = ""
+        rs.Update()
+        Menue("R&echnung")
+        Using Mappe As New ClosedXML.Excel.XLWorkbook(m_Data.RechnungPath & "Müller_Jürgen_00003.XLSX")
+            Assert.Equal("", Mappe.Worksheet(1).Cell("F9").GetString)
+        End Using
     End Sub
 
 End Class

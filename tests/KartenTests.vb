@@ -97,6 +97,26 @@ Public Class KartenTests
     End Sub
 
     <Fact>
+    Public Sub AKvkWithoutBirthDateIsStoredAndShown()
+        File.WriteAllText(Path.Combine(KartenOrdner, "KVK.txt"), KVK.Replace("88=07031975" & vbLf, ""))
+        Menue("&Karte", "&Orga 920 M lesen")
+        Gespeichert()
+        Assert.Contains("Jürgen Müller-Öß", Child("WinAppEGK.frm_EGK_0").Controls("Per_Data_01").Text)
+    End Sub
+
+    <Fact>
+    Public Sub SdioReadsOnAfterAnEgkWithEmptyInsuranceData()
+        EgkEinlegen(False)
+        File.WriteAllText(Path.Combine(KartenOrdner, "EF_VD.xml"), "")
+        Menue("&Karte", "&SDIO 11 lesen")
+        Assert.Equal(0, Zeilen("SELECT * FROM tbl_VK").RecordCount)
+        EgkEinlegen(False)
+        Menue("&Karte", "&SDIO 11 lesen")
+        Assert.Equal("Schäfer", Gespeichert().Fields("Per_Nachname").Value)
+        Assert.Empty(Meldungen)
+    End Sub
+
+    <Fact>
     Public Sub CardsReadWhileTheSearchIsOpenAreSelectedAndFiltered()
         KarteSpeichern("KVK", "111111111", "Adam", "Anton")
         Menue("&Karte", "S&uchen")

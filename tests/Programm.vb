@@ -97,7 +97,8 @@ Module Bedienung
         If Directory.Exists(KartenOrdner) Then Directory.Delete(KartenOrdner, True)
         Directory.CreateDirectory(KartenOrdner)
         Environment.SetEnvironmentVariable("CTAPI_CARD", KartenOrdner)
-        Environment.SetEnvironmentVariable("WMI_SERIALPORTS", "COM1;ORGA 900 USB (COM3)")
+        ' The Orga 920 M answers only at its own port, here one of two digits.
+        Environment.SetEnvironmentVariable("WMI_SERIALPORTS", "COM1;ORGA 900 USB (COM12)")
         Programm.Start()
         CType(Child("WinAppEGK.frm_InfoLic_0").Controls("Btn_Ja"), Button).PerformClick()
         Pump()
