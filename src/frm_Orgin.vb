@@ -54,7 +54,7 @@ Public Class frm_Orgin
         PreViewFrm = Me
     End Sub
 
-    Private Sub frm_Orgin_FormClosed(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frm_Orgin_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Runs on every close, including Escape and Alt+C. FormClosing, since Mono has already
         ' disposed an MDI child when FormClosed comes.
         SaveFormSettings(Me)

@@ -71,7 +71,7 @@ Public Class frm_Rezept
         Me.Rezept1.Focus()
     End Sub
 
-    Private Sub frm_Rezept_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frm_Rezept_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' Moving focus off the date picker raises DTP.LostFocus, which copies the picked date into
         ' Unfalltag before the fields are read.

@@ -200,7 +200,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
 
     End Sub
 
-    Private Sub frm_VkSuchen_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frm_VkSuchen_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' The layout is written back only when a column width changed after the form was shown.
         If ColumnSaveFlg = True Then SaveGridParameter()
