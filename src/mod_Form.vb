@@ -45,15 +45,14 @@ Module mod_Form
 
 
     Private Structure RECT_Type
-        Dim Left_Renamed As Integer
+        Dim Left As Integer
         Dim Top As Integer
-        Dim Right_Renamed As Integer
+        Dim Right As Integer
         Dim bottom As Integer
     End Structure
 
     Public Sub ConvertPIXELSToTWIPS(ByRef X As Integer, ByRef Y As Integer)
         Dim hdc As Integer
-        Dim rv As Integer
         Dim sFactorX, sFactorY As Object
 
         hdc = apiGetDC(0)
@@ -63,7 +62,7 @@ Module mod_Form
         sFactorY = apiGetDeviceCaps(hdc, 90)
         ' The screen DC taken from window 0 must be released to the same window, or every call
         ' leaks a device context.
-        rv = apiReleaseDC(0, hdc)
+        apiReleaseDC(0, hdc)
 
         ' The division yields a fraction and is rounded when stored back into the Integer, so a
         ' pixel-twip round trip can drift by a unit.
@@ -73,13 +72,12 @@ Module mod_Form
 
     Public Sub ConvertTWIPSToPIXELS(ByRef X As Integer, ByRef Y As Integer)
         Dim hdc As Integer
-        Dim rv As Integer
         Dim sFactorX, sFactorY As Object
 
         hdc = apiGetDC(0)
         sFactorX = apiGetDeviceCaps(hdc, 88)
         sFactorY = apiGetDeviceCaps(hdc, 90)
-        rv = apiReleaseDC(0, hdc)
+        apiReleaseDC(0, hdc)
 
         ' At 96 dpi, 1000 twips become 1000 / 1440 * 96 = 66.67, stored as 67 pixels.
         X = (X / TWIPSPERINCH) * sFactorX
@@ -93,7 +91,7 @@ Module mod_Form
 
         Dim strPath As String
 
-        ' This connection string must stay identical to the one built in SaveSetting_Renamed.
+        ' This connection string must stay identical to the one built in SaveSetting.
         strPath = Provider & "Data Source=" & m_Data.FrmParMDB & ";Jet OLEDB:Database Password=" & Kennwort & ";"
 
         cn.Open(strPath) 'Connect to the database
@@ -233,13 +231,13 @@ Module mod_Form
 
                 If (Top + Height) > DesktopHeight Then Top = DesktopHeight - Height
 
-                SaveSetting_Renamed(f.Name, Left & ";" & Top & ";" & Width & ";" & Height)
+                SaveSetting(f.Name, Left & ";" & Top & ";" & Width & ";" & Height)
 
             Case Else
                 ' Child positions are stored 30 twips up and left of the measured position.
                 ' RetrieveFormSettings applies the stored value unchanged, so altering this offset
                 ' shifts every restored child.
-                SaveSetting_Renamed(f.Name, (Left - 30) & ";" & (Top - 30) & ";" & Width & ";" & Height)
+                SaveSetting(f.Name, (Left - 30) & ";" & (Top - 30) & ";" & Width & ";" & Height)
 
         End Select
 
@@ -255,9 +253,9 @@ Module mod_Form
         apiGetWindowRect(f.Handle.ToInt32, pRECT)
 
         ' RECT enthält die Daten in Pixels
-        FLeft = pRECT.Left_Renamed
+        FLeft = pRECT.Left
         FTop = pRECT.Top
-        FWidth = pRECT.Right_Renamed - pRECT.Left_Renamed
+        FWidth = pRECT.Right - pRECT.Left
         FHeight = pRECT.bottom - pRECT.Top
 
         ' Umrechnen in Twips
@@ -273,7 +271,7 @@ Module mod_Form
             apiGetWindowRect(apiGetParent(f.Handle.ToInt32), MDIprect)
 
             ' RECT enthält die Daten in Pixels
-            MDILeft = MDIprect.Left_Renamed
+            MDILeft = MDIprect.Left
             MDITop = MDIprect.Top
 
             ' Umrechnen in Twips
@@ -304,7 +302,7 @@ Module mod_Form
     End Function
 
 
-    Private Sub SaveSetting_Renamed(ByRef fName As String, ByRef Setting As String)
+    Private Sub SaveSetting(ByRef fName As String, ByRef Setting As String)
 
 
         Dim rs As Recordset
