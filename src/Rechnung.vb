@@ -21,11 +21,10 @@ Module Rechnung
 
         rs = New ADODB.Recordset
         rs.ActiveConnection = cn
-        ' Client cursor (3), keyset (1), optimistic locking (3); the client cursor gives a usable
-        ' RecordCount.
-        rs.CursorLocation = 3
-        rs.CursorType = 1
-        rs.LockType = 3
+        ' The client cursor gives a usable RecordCount.
+        rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+        rs.CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+        rs.LockType = ADODB.LockTypeEnum.adLockOptimistic
 
 
         rs.Source = "SELECT * FROM tbl_Rechnung "
@@ -128,9 +127,9 @@ Module Rechnung
 
         rs = New ADODB.Recordset
         rs.ActiveConnection = cn
-        rs.CursorLocation = 3
-        rs.CursorType = 1
-        rs.LockType = 3
+        rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+        rs.CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+        rs.LockType = ADODB.LockTypeEnum.adLockOptimistic
 
         rs.Source = "SELECT * FROM tbl_VK WHERE tbl_VK.IDVK=" & CStr(IDVK) & "; "
         rs.Open()

@@ -19,7 +19,7 @@ Public Class frm_Rezept
     Dim BtnWert As Integer = 0
     Dim rcc As Boolean = False
     Dim CtlNameFocuset As String = ""
-    Dim x As Integer = 580
+    Dim Std_Width As Integer = 580
     Public Sub New(ByRef MdiParent As Form, ByVal DataPath As String)
         MyBase.New(MdiParent)
 
@@ -27,10 +27,10 @@ Public Class frm_Rezept
         Me.MaximizeBox = False
         Me.MinimizeBox = False
 
-        ' With x = 580 the form stays between 696 x 522 and 870 x 652, both about 4:3, so Zoom
-        ' ranges from 1.2 to 1.5.
-        Me.MinimumSize = New System.Drawing.Size(1.2 * x, 0.9 * x)
-        Me.MaximumSize = New System.Drawing.Size(1.5 * x, 1.125 * x)
+        ' With Std_Width = 580 the form stays between 696 x 522 and 870 x 652, both about 4:3, so
+        ' Zoom ranges from 1.2 to 1.5.
+        Me.MinimumSize = New System.Drawing.Size(1.2 * Std_Width, 0.9 * Std_Width)
+        Me.MaximumSize = New System.Drawing.Size(1.5 * Std_Width, 1.125 * Std_Width)
 
         Dim cnArzt As New ADODB.Connection
 
@@ -424,7 +424,7 @@ Public Class frm_Rezept
 
 
         '' Skallierung bestimmen
-        Zoom = Me.Width / x
+        Zoom = Me.Width / Std_Width
 
         ' Zoom stays 1 while the controls above are placed, so every stored position is at the
         ' 580-pixel scale. Only after that is the current width applied.
@@ -692,8 +692,6 @@ Ende:
         Next ctl
     End Sub
     Private Sub frm_Rezept_ResizeEnd(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ResizeEnd
-
-        Const Std_Width As Integer = 580
 
         ' Whichever side changed more drives the other, keeping 4:3. Dragging the width to 870
         ' sets the height to 652.

@@ -271,12 +271,11 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
                         VKID = Dat_Grid.Rows(Zeile).Cells("IDVK").Value.ToString
                         Dim rec As New ADODB.Recordset
                         rec.ActiveConnection = Connect
-                        ' The values are the ADO constants for a client-side cursor (3), a dynamic
-                        ' cursor (2) and optimistic locking (3). A client cursor gives a real
-                        ' RecordCount, which the check below depends on.
-                        rec.CursorLocation = 3
-                        rec.CursorType = 2
-                        rec.LockType = 3
+                        ' A client-side cursor gives a real RecordCount, which the check below
+                        ' depends on.
+                        rec.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+                        rec.CursorType = ADODB.CursorTypeEnum.adOpenDynamic
+                        rec.LockType = ADODB.LockTypeEnum.adLockOptimistic
                         rec.Source = "SELECT * FROM tbl_VK WHERE tbl_VK.IDVK=" & VKID & "; "
                         rec.Open()
                         ' Only rows with DeleteFlg True are listed, so setting it to False takes
@@ -290,9 +289,9 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
                 'Pat betroffen?
                 Dim Rec2 As New ADODB.Recordset
                 Rec2.ActiveConnection = Connect
-                Rec2.CursorLocation = 3
-                Rec2.CursorType = 2
-                Rec2.LockType = 3
+                Rec2.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+                Rec2.CursorType = ADODB.CursorTypeEnum.adOpenDynamic
+                Rec2.LockType = ADODB.LockTypeEnum.adLockOptimistic
                 Rec2.Source = "SELECT * FROM tbl_VK WHERE DeleteFlg=True"
                 Rec2.Open()
 
@@ -518,9 +517,9 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
         Dim RS As New ADODB.Recordset
         With RS
             .ActiveConnection = Connect
-            .CursorLocation = 3
-            .CursorType = 1
-            .LockType = 3
+            .CursorLocation = ADODB.CursorLocationEnum.adUseClient
+            .CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+            .LockType = ADODB.LockTypeEnum.adLockOptimistic
             Sql = "SELECT tbl_FrmSetting.Setting FROM tbl_FrmSetting WHERE tbl_FrmSetting.ComputerName='" & SqlText(ComputerName()) & "' AND tbl_FrmSetting.UserName='" & SqlText(NetworkUserID()) & "' AND tbl_FrmSetting.FrmName='" & Me.Name & "_Grid" & "';"
             .Source = Sql
             .Open()
@@ -537,9 +536,9 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
                 RS = New ADODB.Recordset
                 With RS
                     .ActiveConnection = Connect
-                    .CursorLocation = 3
-                    .CursorType = 1
-                    .LockType = 3
+                    .CursorLocation = ADODB.CursorLocationEnum.adUseClient
+                    .CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+                    .LockType = ADODB.LockTypeEnum.adLockOptimistic
                     .Source = "SELECT * FROM tbl_FrmSetting "
                     .Open()
                     .AddNew()
@@ -568,9 +567,9 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
         Dim RS As New ADODB.Recordset
         With RS
             .ActiveConnection = Connect
-            .CursorLocation = 3
-            .CursorType = 1
-            .LockType = 3
+            .CursorLocation = ADODB.CursorLocationEnum.adUseClient
+            .CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+            .LockType = ADODB.LockTypeEnum.adLockOptimistic
             .Source = "SELECT tbl_FrmSetting.Setting FROM tbl_FrmSetting WHERE tbl_FrmSetting.ComputerName='" & SqlText(ComputerName()) & "' AND tbl_FrmSetting.UserName='" & SqlText(NetworkUserID()) & "' AND tbl_FrmSetting.FrmName='" & Me.Name & "_Grid" & "';"
             .Open()
             If .RecordCount <> 0 Then

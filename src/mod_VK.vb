@@ -90,9 +90,9 @@ Module mod_VK
 
         rs = New ADODB.Recordset
         rs.ActiveConnection = cn
-        rs.CursorLocation = 3
-        rs.CursorType = 1
-        rs.LockType = 3
+        rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+        rs.CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+        rs.LockType = ADODB.LockTypeEnum.adLockOptimistic
         rs.Source = "SELECT * FROM tbl_VK "
         rs.Open()
         rs.AddNew()
@@ -109,9 +109,9 @@ Module mod_VK
 
         rs = New ADODB.Recordset
         rs.ActiveConnection = cn
-        rs.CursorLocation = 3
-        rs.CursorType = 1
-        rs.LockType = 3
+        rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+        rs.CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+        rs.LockType = ADODB.LockTypeEnum.adLockOptimistic
         rs.Source = "SELECT * FROM tbl_VKTS "
         rs.Open()
         rs.AddNew()

@@ -404,7 +404,7 @@ Module mod_ctApi_Orga920M
                         '' Kommando: Header und Datenlänge
                         dad = 0 '' card terminal
                         sad = 2 '' host program
-                        lenr = 32000 ''BUFSIZE
+                        lenr = MAXBUF
                         command(0) = &H0 '' CLA
                         command(1) = &HB0 '' INS
                         command(2) = &H81 '' P1
