@@ -12,7 +12,7 @@ Public Class frm_Orgin
         Dim iCount As Integer = 0
         ' MdiParent must not be Nothing, because its MdiChildren is read before any check.
         For i = 0 To MdiParent.MdiChildren.Length - 1
-            If CType(MdiParent.MdiChildren(i), Form).Name.Contains((Me.GetType.ToString)) Then iCount = iCount + 1
+            If MdiParent.MdiChildren(i).Name.Contains(Me.GetType.ToString) Then iCount = iCount + 1
         Next
         If MdiParent.IsMdiContainer Then
             Me.MdiParent = MdiParent

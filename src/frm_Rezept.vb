@@ -118,7 +118,7 @@ Public Class frm_Rezept
                             SetArztStempel()
                         Case "ArztNr"
                             SetArztStempel()
-                            rs.Fields(ctl.Name).Value = CStr(ctl.Text)
+                            rs.Fields(ctl.Name).Value = ctl.Text
                         Case "Unfalltag"
                             ' Unfalltag holds dd.MM.yy text, and anything that does not parse as a
                             ' date leaves the column unchanged.
@@ -126,7 +126,7 @@ Public Class frm_Rezept
                                 rs.Fields(ctl.Name).Value = CDate(ctl.Text)
                             End If
                         Case Else
-                            rs.Fields(ctl.Name).Value = CStr(ctl.Text)
+                            rs.Fields(ctl.Name).Value = ctl.Text
                     End Select
                 End If
 
@@ -139,13 +139,13 @@ Public Class frm_Rezept
                 Dim Nr As Integer
                 ' A checkbox name has the form rz<n>_<state>, and only boxes whose state is not 00
                 ' count.
-                Select Case CStr(ctl.Name.Split("_").GetValue(1).ToString)
+                Select Case ctl.Name.Split("_").GetValue(1).ToString
                     Case "00"
                     Case Else
                         ' Bit n-1 stands for box n. "rz5_01" gives Nr 4 and adds 16, so boxes 1
                         ' and 14 together give 1 + 8192 = 8193. With 14 boxes the value stays
                         ' within 0 to 16383.
-                        Nr = CInt(CStr(ctl.Name.Split("_").GetValue(0).ToString).Substring(2, ctl.Name.Split("_").GetValue(0).ToString.Length - 2).ToString) - 1
+                        Nr = CInt(ctl.Name.Split("_").GetValue(0).ToString.Substring(2, ctl.Name.Split("_").GetValue(0).ToString.Length - 2)) - 1
                         BtnWert = BtnWert + (2 ^ Nr)
                 End Select
 
@@ -682,13 +682,10 @@ Ende:
             End If
         Next
 
-        Dim CtlCount As Integer = 0
-
         ' All controls stay hidden while the form is dragged and are shown again, rescaled, in
         ' ResizeEnd.
         For Each ctl As Control In Me.PictureBox.Controls
             ctl.Visible = False
-            CtlCount = CtlCount + 1
         Next ctl
     End Sub
     Private Sub frm_Rezept_ResizeEnd(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ResizeEnd
@@ -791,9 +788,8 @@ Ende:
 
     Private Sub DTP_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles DTP.LostFocus
         If Me.DTPFlg Then
-            Dim D As Date = CDate(DTP.Value.ToString)
             ' The two-digit year matches the dd.MM.yy text that the save parses back with IsDate.
-            Unfalltag.Text = Format(D, "dd.MM.yy")
+            Unfalltag.Text = Format(DTP.Value, "dd.MM.yy")
 
             DTP.Visible = False
             Unfalltag.Visible = True

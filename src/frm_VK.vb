@@ -345,7 +345,7 @@ Public Class frm_VK
             Case "eGK"
                 Ctl_eGK.Visible = True
             Case Else
-                MsgBox("Fehler Kartentyp ist unbekannt", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "")
+                MsgBox("Fehler Kartentyp ist unbekannt", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, "")
 
         End Select
 
@@ -376,7 +376,7 @@ Public Class frm_VK
             Case "eGK"
                 Me.Ctl_eGK.TabPages(TabPageIndex).Controls.Add(GroupBox)
             Case Else
-                MsgBox("Fehler diesen Kartentyp gibt es nicht", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "")
+                MsgBox("Fehler diesen Kartentyp gibt es nicht", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, "")
         End Select
         ' Every frame, label and text box is also appended to CtlFrmBoxCol, in creation order.
         CtlFrmBoxCol.AddLast(GroupBox)
@@ -444,7 +444,7 @@ Public Class frm_VK
             Case "eGK"
                 TxtBoxCol_eGK.AddLast(TextBox)
             Case Else
-                MsgBox("Fehler TxtBoxCol_KVK/TxtBoxCol_eGK ", CType(MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgBoxStyle), "")
+                MsgBox("Fehler TxtBoxCol_KVK/TxtBoxCol_eGK ", MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, "")
         End Select
     End Sub
 

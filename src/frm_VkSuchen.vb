@@ -40,14 +40,14 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
 
         Txt_Suchen = New TextBox
         With Txt_Suchen
-            .Font = New Font("MS Sans Serif", CSng(10), FontStyle.Bold)
+            .Font = New Font("MS Sans Serif", 10, FontStyle.Bold)
             .Width = 280
             .Top = Ypos
             .Left = Xpos
         End With
         Me.Controls.Add(Txt_Suchen)
 
-        Dim fontT = New Font("Arial", CSng(8), FontStyle.Bold)
+        Dim fontT = New Font("Arial", 8, FontStyle.Bold)
         Dim Lbl_IDPat As Label
         Lbl_IDPat = New Label()
         With Lbl_IDPat
@@ -219,7 +219,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
         If IsNothing(Dat_Grid.CurrentCell) Then
             Exit Sub
         End If
-        Dim index As Int32 = Dat_Grid.Rows(Dat_Grid.CurrentCell.RowIndex).Index
+        Dim index As Int32 = Dat_Grid.CurrentCell.RowIndex
 
         ' ID der selektierten Pat aus Patientenstruktur
         Pat.IDPat = (Dat_Grid.Rows(index).Cells("IDPat").Value.ToString)
@@ -256,14 +256,12 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
                 Connect.Open(PathMDB)
 
                 Dim obj As Object
-                Dim strSQL As String
                 Dim Zeile As Int32
                 Dim VKID As String
                 Dim r As Int32
 
                 With Dat_Grid
                     For Each obj In .SelectedRows
-                        strSQL = obj.ToString
                         ' Each entry of SelectedRows is a DataGridViewRow, and its Index is the
                         ' grid row index.
                         Zeile = obj.Index
@@ -587,9 +585,8 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
     End Function
 
     Public Sub FindCell(ByVal IDVK As Int32)
-        Dim DGView As System.Windows.Forms.BindingSource = DirectCast(Dat_Grid.DataSource, System.Windows.Forms.BindingSource)
         ' Find returns -1 when no row has this IDVK. In that case the current position is kept.
-        Dim index As Int32 = DGView.Find("IDVK", IDVK)
+        Dim index As Int32 = BindingSource.Find("IDVK", IDVK)
 
         If index >= 0 Then BindingSource.Position = index
 

@@ -154,7 +154,6 @@ Module mod_Form
         Dim Position As Short
         Dim CurrentField As Short
         Dim Counter As Short
-        Dim FormSettings As Boolean = False
         Dim FrmSetting As String
 
         ' hole die Einstellungen
@@ -200,11 +199,8 @@ Module mod_Form
         ' defaults with size 0 rely on it.
         f.SetBounds(FormFields(0), FormFields(1), Math.Max(FormFields(2), f.MinimumSize.Width), Math.Max(FormFields(3), f.MinimumSize.Height))
 
-
-        FormSettings = True
-
         ' The result is always True.
-        Return FormSettings
+        Return True
 
     End Function
 

@@ -268,7 +268,7 @@ Module mod_Rezept_Drucken
                         ' which keeps a 348:261 aspect.
                         Dim p As New Point(CType((Left_mm(i + 1) + o_IncreasX) * PtJeMm, Int32), CType((Top_mm(i + 1) + o_IncreasY) * PtJeMm, Int32))
                         Dim r As New Rectangle(p.X, p.Y, CType(Width_mm(i + 1) * PtJeMm, Int32), CType(Height_mm(i + 1) * PtJeMm, Int32))
-                        g.DrawImage((rrStempel), r)
+                        g.DrawImage(rrStempel, r)
                 End Select
             End If
 

@@ -273,8 +273,6 @@ Module mod_ctApi_Orga920M
                         End If
 
                         '' Lesen der Daten aus Datei (max. 256 Datenbyte)
-                        Dim RsName As String = ""
-
                         Dim art As Integer = 0
 
                         i = 0
@@ -728,10 +726,7 @@ RcError: '' ausserhalb von Schlearge etc. Fehler oder Abbruch
     ''' </summary>
     Private Sub MsgBoxWait(ByVal Txt As String, ByVal t As Integer)
 
-        Dim iRetVal As Integer
-
-
-        iRetVal = CreateObject("WScript.Shell").Popup(Txt, t, "")
+        CreateObject("WScript.Shell").Popup(Txt, t, "")
     End Sub
     ''' <summary>
     ''' Goes backwards because Close removes the form from MdiChildren. FlgEsc is left True, so

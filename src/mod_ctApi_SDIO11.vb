@@ -66,7 +66,7 @@ Module mod_ctApi_SDIO11
         CrDelete()
 
         ret = CT_init(ctn, pn)
-        If ret = 246 = True Then ' Terminal nicht vorhanden
+        If ret = 246 Then ' Terminal nicht vorhanden
             VK_Status.mMeldung = "Kein Terminal " & VK_Status.TerminalName & " gefunden." & vbCr & "Prüfen Sie ob das Gerät eingeschaltet ist!"
             MsgBox(VK_Status.mMeldung, vbExclamation, "Achtung")
         ElseIf ret = 0 Then
