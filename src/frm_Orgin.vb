@@ -28,7 +28,7 @@ Public Class frm_Orgin
         BtnCollection_load = New LinkedList(Of Control)
     End Sub
 
-    Protected Function LoadDataInControls__(ByRef TextBoxCollection As LinkedList(Of Control), DatabaseName As String, Sql As String, Optional colorize As Boolean = False, Optional lockstate As Boolean = False) As Boolean
+    Protected Function LoadDataInControls(ByRef TextBoxCollection As LinkedList(Of Control), DatabaseName As String, Sql As String, Optional colorize As Boolean = False, Optional lockstate As Boolean = False) As Boolean
     End Function
 
     ''' <summary>
@@ -335,8 +335,8 @@ Public Class frm_Orgin
         ''' exist.
         ''' </summary>
         Sub New(TableName As String, List As LinkedList(Of Control), IDVK As Long)
-            Dim ADOX As New IO.FileInfo(m_Data.DataMDB)
-            If ADOX.Exists Then
+            Dim DataFile As New IO.FileInfo(m_Data.DataMDB)
+            If DataFile.Exists Then
                 Me.Connection = New OleDb.OleDbConnection(Provider & " Data Source=" & m_Data.DataMDB)
                 Me.sList = List
                 Me.sTAB = New DataTable
@@ -352,9 +352,9 @@ Public Class frm_Orgin
                 ' Remove throws.
                 Me.Sql = Sql.Remove(Sql.Length - 2)
                 Me.Sql = "SELECT " & Sql & " From " & TableName & " WHERE IDVK = " & IDVK
-                Dim ADODBCommand As New OleDb.OleDbCommand(Me.Sql, Me.Connection)
+                Dim SelectCommand As New OleDb.OleDbCommand(Me.Sql, Me.Connection)
                 Me.Connection.Open()
-                Me.sTAB.Load(ADODBCommand.ExecuteReader)
+                Me.sTAB.Load(SelectCommand.ExecuteReader)
                 Me.Connection.Close()
 
                 ' Only the first matching row is shown. Rows(0) throws when no row has this IDVK.

@@ -18,7 +18,7 @@ Public Class frm_Rezept
     Dim OldHeight As Integer
     Dim BtnWert As Integer = 0
     Dim rcc As Boolean = False
-    Dim CtlNameFocuset As String = ""
+    Dim CtlNameFocused As String = ""
     Dim Std_Width As Integer = 580
     Public Sub New(ByRef MdiParent As Form, ByVal DataPath As String)
         MyBase.New(MdiParent)
@@ -677,7 +677,7 @@ Ende:
         DTPFlg = False
         For Each ctl As Control In Me.PictureBox.Controls
             If ctl.Focused Then
-                CtlNameFocuset = ctl.Name
+                CtlNameFocused = ctl.Name
                 Exit For
             End If
         Next
@@ -731,7 +731,7 @@ Ende:
 
         ' Focus returns to the control that had it when resizing began.
         For Each ctl As Control In Me.PictureBox.Controls
-            If ctl.Name = CtlNameFocuset Then
+            If ctl.Name = CtlNameFocused Then
                 ctl.Focus()
                 Exit For
             End If

@@ -234,11 +234,11 @@ Public Class frm_VK
         SetLbl("Zusatz", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H), 1)
         SetTxt("Str_Anschriftenzusatz", New System.Drawing.Point(L, T), New System.Drawing.Size(310, H))
 
-        Dim VerticalOff As Integer = 15
+        Dim WidthOff As Integer = 15
         ' Frames on the eGK pages are 820 - 15 = 805 px wide, and the rightmost boxes below end at
         ' 801.
         SetFrame(1, "Versicherungsschutz", New System.Drawing.Point(5, 10), _
-                 New System.Drawing.Size(Ctl_eGK.Width - VerticalOff, 102))
+                 New System.Drawing.Size(Ctl_eGK.Width - WidthOff, 102))
         Off = 6 : L = Off : T = 20 : W = 135
         SetLbl("Versichert ab", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
         SetLbl("Versichert bis", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
@@ -256,7 +256,7 @@ Public Class frm_VK
         SetTxt("Kos_Kostentraegerlaendercode", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
 
         SetFrame(1, "Gesetzliche Krankenversicherung", New System.Drawing.Point(5, 115), _
-                 New System.Drawing.Size(Ctl_eGK.Width - VerticalOff, 102))
+                 New System.Drawing.Size(Ctl_eGK.Width - WidthOff, 102))
         Off = 6 : L = Off : T = 20 : W = 135
         SetLbl("Vesichertenart", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
         SetLbl("Rechtskreis", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
@@ -288,7 +288,7 @@ Public Class frm_VK
         SetTxt("Kos_Name", New System.Drawing.Point(L - 24, T), New System.Drawing.Size(W + 225, H))
 
         SetFrame(1, "Private Krankenversicherung", New System.Drawing.Point(5, 220), _
-                 New System.Drawing.Size(Ctl_eGK.Width - VerticalOff, 126))
+                 New System.Drawing.Size(Ctl_eGK.Width - WidthOff, 126))
         Off = 6 : L = Off : T = 20 : W = 135
         SetLbl("Tarifkennzeichen", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
         SetLbl("Wahlleistung Unterkunft", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
@@ -312,7 +312,7 @@ Public Class frm_VK
         SetTxt("Zus_Teilnahme_ClinicCard_Verfahren", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
 
         SetFrame(2, "Geschützte Daten", New System.Drawing.Point(5, 10), _
-                 New System.Drawing.Size(Ctl_eGK.Width - VerticalOff, 102))
+                 New System.Drawing.Size(Ctl_eGK.Width - WidthOff, 102))
         Off = 6 : L = Off : T = 20 : W = 155
         SetLbl("Besondere Personengruppen", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))
         SetLbl("DMP_Kennzeichnung", New System.Drawing.Point(L, T), New System.Drawing.Size(W, H))

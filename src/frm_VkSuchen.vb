@@ -14,7 +14,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
     Private Where2 As String = "Nachname"
     Private Filter As String = ""
     Private Sort As String = ""
-    Private KeyCarAnalyser As Boolean
+    Private KeyCharAnalyser As Boolean
     Private Tmp_Suchen As String
     Private strColWidth As String = ""
     Private IniFlg As Boolean = False
@@ -165,11 +165,11 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
     End Sub
 
     ' Liefert DataTable für SourceBindung der Data/GridView)
-    Private Function GetData(ByVal Sql1 As String, ByVal DataPath As String) As DataTable
+    Private Function GetData(ByVal Sql As String, ByVal DataPath As String) As DataTable
         Dim PathMDB = Provider & ";Data Source=" & DataPath & ";Jet OLEDB:Database Password=" & Kennwort & ";"
         DataAdapter = New System.Data.OleDb.OleDbDataAdapter(Sql, PathMDB)
         Table1 = New DataTable()
-        DataAdapter.Fill(table1)
+        DataAdapter.Fill(Table1)
         Return Table1
     End Function
 
@@ -372,16 +372,16 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
     Private Sub Txt_Suchen_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Txt_Suchen.KeyPress
         ' A typed digit switches the search to the insured number (Nr). Any other character
         ' switches it to the surname.
-        If IsNumeric(e.KeyChar.ToString) = True Then KeyCarAnalyser = True Else KeyCarAnalyser = False
+        If IsNumeric(e.KeyChar.ToString) = True Then KeyCharAnalyser = True Else KeyCharAnalyser = False
         If Txt_Suchen.Text.Length > 1 Then
             If Asc(e.KeyChar.ToString) = 8 Then
                 ' KeyPress fires before the text changes, so on a backspace (character 8) the
                 ' second-to-last character is the one that will be last afterwards. Example:
                 ' "AB12" plus backspace checks "1" and keeps searching by Nr.
                 If IsNumeric(Mid(Txt_Suchen.Text, Txt_Suchen.Text.Length - 1, 1)) = True Then
-                    KeyCarAnalyser = True
+                    KeyCharAnalyser = True
                 Else
-                    KeyCarAnalyser = False
+                    KeyCharAnalyser = False
                 End If
             End If
         End If
@@ -400,7 +400,7 @@ Public Partial Class frm_VkSuchen : Inherits WinAppEGK.frm_Orgin
             Tmp_Suchen = Txt_Suchen.Text
         End If
 
-        If KeyCarAnalyser = True Then
+        If KeyCharAnalyser = True Then
             Filter = Where1
             Sort = Where1
         Else

@@ -55,14 +55,14 @@ Module mod_Rezept_Drucken
     ''' </summary>
     Private Function RezeptPrinterName() As String
 
-        Dim strrStamp As String = My.Application.Info.DirectoryPath & "/data/printer.ini"
-        Dim f As New FileInfo(strrStamp)
+        Dim IniPath As String = My.Application.Info.DirectoryPath & "/data/printer.ini"
+        Dim f As New FileInfo(IniPath)
 
         Dim f_Printer As String = ""
 
         If f.Exists Then
 
-            Dim f_Stream As FileStream = New FileStream(strrStamp, FileMode.Open, FileAccess.Read)
+            Dim f_Stream As FileStream = New FileStream(IniPath, FileMode.Open, FileAccess.Read)
             Dim f_StrmRdr As StreamReader = New StreamReader(f_Stream)
 
             Dim s As String = ""

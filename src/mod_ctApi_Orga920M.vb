@@ -74,7 +74,7 @@ Module mod_ctApi_Orga920M
         Dim Current_battery_level_in_percent As Integer
         Dim Current_record_count As Integer
         Dim Current_authentication_state As Integer
-        Dim Current_authentication_countert As Integer
+        Dim Current_authentication_counter As Integer
         Dim Current_device_date_long As DateTime
         Dim Data_transfer_interval As Integer
         Dim Data_transfer_card_type As Integer
@@ -273,15 +273,15 @@ Module mod_ctApi_Orga920M
                         End If
 
                         '' Lesen der Daten aus Datei (max. 256 Datenbyte)
-                        Dim art As Integer = 0
+                        Dim StartPos As Integer = 0
 
                         i = 0
                         ' Each field starts with a tag byte above 127; the tag and the byte after
                         ' it are skipped, and the value runs until the next byte above 127. Tag 8E
                         ' ends the file.
                         Do
-                            art = i
-                            For i = art To lenr - 1
+                            StartPos = i
+                            For i = StartPos To lenr - 1
                                 rs_Name = Right("0" & Hex(response(i)), 2)
                                 If response(i) > 127 Then Exit For
                             Next i
@@ -290,9 +290,9 @@ Module mod_ctApi_Orga920M
 
                             CtStr = ""
 
-                            art = i + 2
+                            StartPos = i + 2
 
-                            For i = art To lenr - 1
+                            For i = StartPos To lenr - 1
 
                                 If response(i) > 127 Then
                                     Exit For
@@ -323,10 +323,10 @@ Module mod_ctApi_Orga920M
                             '' XML-Tag = Rs_Name
                             '' Inhalt = CtStr
                             SetRecordKVK(rs_Name, CtStr)
-                        Loop While art < lenr - 10
+                        Loop While StartPos < lenr - 10
 
-                        art = i
-                        For i = art To lenr - 1
+                        StartPos = i
+                        For i = StartPos To lenr - 1
                             rs_Name = Right("0" & Hex(response(i)), 2)
                             If response(i) > 127 Then
                                 Exit For
