@@ -2,7 +2,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Searching the stored cards, the prescription and the invoice, on cards stored as a terminal
-''' stores them (issues: search, prescription, invoice).
+''' stores them.
 ''' </summary>
 Public Class ArbeitTests
     Implements IDisposable

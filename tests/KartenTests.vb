@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' Reading cards with the Orga 920 M and the SDIO 11 (issue: read insurance cards).
+''' Reading cards with the Orga 920 M and the SDIO 11.
 ''' </summary>
 Public Class KartenTests
     Implements IDisposable

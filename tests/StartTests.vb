@@ -1,5 +1,5 @@
 ''' <summary>
-''' The first start, the licence answer and the window places (issue: build the program and start it).
+''' The first start, the licence answer and the window places.
 ''' </summary>
 Public Class StartTests
     Implements IDisposable
